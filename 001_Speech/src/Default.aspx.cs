@@ -1,0 +1,116 @@
+using System.Speech;
+using System.Threading;
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Web;
+using System.Web.UI;
+using System.Web.UI.WebControls;
+
+namespace Speech
+{
+    public partial class Default : System.Web.UI.Page
+    {
+        // Instancia da lista - Vozes
+        List<string> lstVozes = null;
+
+        private string MENSAGEM_AUDIO = @"C:\TEMP\chamada.wav";
+        private string voz = string.Empty;
+       /// <summary>
+       /// Runs on every request, postbacks included, and polls once per second until the voice
+       /// thread ends so lstVozes is filled before it is bound.
+       /// </summary>
+       protected void Page_Load(object sender, EventArgs e)
+        {
+            //Obtem as vozes em thread
+            Thread tGetVozes = new Thread(GetVoices);
+            //inicia a thread
+            tGetVozes.Start();
+            while (tGetVozes.IsAlive) Thread.Sleep(1000);
+            //define o databind em boxVozes
+            boxVozes.DataSource = lstVozes;
+            boxVozes.DataBind();
+        }
+
+        /// <summary>
+        /// Obter todas as vozes instaladas na maquina
+        /// </summary>
+        public void GetVoices()
+        {
+            List<System.Speech.Synthesis.InstalledVoice> vozes = null;
+            System.Speech.Synthesis.SpeechSynthesizer synth = new System.Speech.Synthesis.SpeechSynthesizer();
+            vozes = synth.GetInstalledVoices().ToList(); //Trazer todas as vozes instaladas na maquina do servidor
+            lstVozes = new List<string>();
+            foreach (System.Speech.Synthesis.InstalledVoice voz in vozes)
+            {
+                //Adiciona os nomes na lista
+                lstVozes.Add(voz.VoiceInfo.Name + " (" + voz.VoiceInfo.Culture.Name + ")");
+            }
+        }
+
+        protected void btnChamar_Click(object sender, EventArgs e)
+        {
+            //Chama a mensagem
+            Speak(txtMensagem.Text);
+        }
+
+        /// <summary>
+        /// Falar mensagem no servidor
+        /// </summary>
+        /// <param name="word">Mensagem informada</param>
+        public void Speak(string word)
+        {
+            // The caller blocks until the thread ends, so the WAV file is complete when Speak
+            // returns.
+            Thread tSpeak = new Thread(DoSpeech);
+            tSpeak.Start(word);
+            while (tSpeak.IsAlive) Thread.Sleep(1000); // Le a mensagem ate o final, sem interrupção
+        }
+
+        /// <summary>
+        /// Leitura de mensagem em Thread
+        /// </summary>
+        /// <param name="Text">Mensagem</param>
+        private void DoSpeech(object Text)
+        {
+            if (Text == null) return;
+            string texto = Text as string;
+            if (texto == null) return;
+            try
+            {
+                System.Speech.Synthesis.SpeechSynthesizer synth = new System.Speech.Synthesis.SpeechSynthesizer();
+                // 44100 Hz, 16-bit, mono gives 88200 bytes of WAV data per second of speech.
+                System.Speech.AudioFormat.SpeechAudioFormatInfo formatoAudio = new System.Speech.AudioFormat.SpeechAudioFormatInfo(44100, System.Speech.AudioFormat.AudioBitsPerSample.Sixteen, System.Speech.AudioFormat.AudioChannel.Mono);
+                try
+                {
+                    // voz is a per-request field. It holds a name only when the selection event
+                    // ran earlier in this same postback.
+                    synth.SelectVoice(voz); //Escolher a voz, lançada pelo usuario
+                    synth.SetOutputToWaveFile(MENSAGEM_AUDIO, formatoAudio);
+                    synth.Speak(Text.ToString());
+                    synth.Dispose();
+                }
+                finally
+                {
+                    if (synth != null)
+                        ((IDisposable)synth).Dispose();
+                }
+            }
+            catch (Exception ex)
+            {
+                // Synthesis errors are written into the page output instead of being rethrown.
+                Response.Write(ex.Message);
+            }
+        }
+
+        protected void boxVozes_SelectedIndexChanged(object sender, EventArgs e)
+        {
+            // SelectedValue has the form "Name (Culture)", so the text before '(' is "Name " with
+            // a trailing space. For example, "Voice A (en-US)" becomes "Voice A ".
+            voz = boxVozes.SelectedValue.Split('(')[0]; //pegar o nome da voz
+            // This drops that trailing space so the name matches what SelectVoice expects, e.g.
+            // "Voice A ".
+            voz = voz.Substring(0, voz.Length-1); //remover o ultimo caracter
+        }
+    }
+}
