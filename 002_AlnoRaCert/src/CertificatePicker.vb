@@ -14,7 +14,7 @@ Imports System.xml
 Public Class CertificatePicker
     Private cert As X509Certificate2
     ''' <summary>
-    ''' Opened in LoadingCerts and closed by the Cancel button.
+    ''' Opened in LoadingCerts and closed by the OK and Cancel buttons.
     ''' </summary>
     Private store As X509Store
 
@@ -39,8 +39,12 @@ Public Class CertificatePicker
 
 
     Private Sub BtnOk_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnOk.Click
-
-
+        ' Grid row i describes store.Certificates(i).
+        If DgCerts.SelectedRows.Count > 0 Then
+            cert = store.Certificates(DgCerts.SelectedRows(0).Index)
+        End If
+        store.Close()
+        Me.Close()
     End Sub
 
     Private Sub CertificatePicker_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load

@@ -11,9 +11,7 @@ Imports Galdador.CertificadoToken
 Imports System.Web.Script.Serialization
 
 
-<System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)> _
 <Microsoft.VisualBasic.ComClass("30f865b2-e14c-4057-a39e-fc1d2f2a1239", "6402be8a-662e-4bfb-a1d8-197dd537cea5", "339f2fd7-bcfb-4607-91e3-3df89f1a3ba5")> _
-<System.Runtime.InteropServices.Guid("30f865b2-e14c-4057-a39e-fc1d2f2a1239")> _
 Public Class ClientWS
 #Region "COM Registration"
     ''' <summary>
