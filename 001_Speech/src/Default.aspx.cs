@@ -16,12 +16,15 @@ namespace Speech
 
         private string MENSAGEM_AUDIO = @"C:\TEMP\chamada.wav";
         private string voz = string.Empty;
+        // Only one request at a time writes MENSAGEM_AUDIO.
+        private static readonly object trava = new object();
        /// <summary>
-       /// Runs on every request, postbacks included, and polls once per second until the voice
-       /// thread ends so lstVozes is filled before it is bound.
+       /// Runs on the first request only, as a postback keeps the list and its selection in view
+       /// state, and polls once per second until the voice thread ends so lstVozes is filled before it is bound.
        /// </summary>
        protected void Page_Load(object sender, EventArgs e)
         {
+            if (IsPostBack) return;
             //Obtem as vozes em thread
             Thread tGetVozes = new Thread(GetVoices);
             //inicia a thread
@@ -40,6 +43,7 @@ namespace Speech
             List<System.Speech.Synthesis.InstalledVoice> vozes = null;
             System.Speech.Synthesis.SpeechSynthesizer synth = new System.Speech.Synthesis.SpeechSynthesizer();
             vozes = synth.GetInstalledVoices().ToList(); //Trazer todas as vozes instaladas na maquina do servidor
+            synth.Dispose();
             lstVozes = new List<string>();
             foreach (System.Speech.Synthesis.InstalledVoice voz in vozes)
             {
@@ -50,7 +54,8 @@ namespace Speech
 
         protected void btnChamar_Click(object sender, EventArgs e)
         {
-            //Chama a mensagem
+            //Chama a mensagem com a voz selecionada
+            boxVozes_SelectedIndexChanged(sender, e);
             Speak(txtMensagem.Text);
         }
 
@@ -62,9 +67,12 @@ namespace Speech
         {
             // The caller blocks until the thread ends, so the WAV file is complete when Speak
             // returns.
-            Thread tSpeak = new Thread(DoSpeech);
-            tSpeak.Start(word);
-            while (tSpeak.IsAlive) Thread.Sleep(1000); // Le a mensagem ate o final, sem interrupção
+            lock (trava)
+            {
+                Thread tSpeak = new Thread(DoSpeech);
+                tSpeak.Start(word);
+                while (tSpeak.IsAlive) Thread.Sleep(1000); // Le a mensagem ate o final, sem interrupção
+            }
         }
 
         /// <summary>
@@ -83,8 +91,7 @@ namespace Speech
                 System.Speech.AudioFormat.SpeechAudioFormatInfo formatoAudio = new System.Speech.AudioFormat.SpeechAudioFormatInfo(44100, System.Speech.AudioFormat.AudioBitsPerSample.Sixteen, System.Speech.AudioFormat.AudioChannel.Mono);
                 try
                 {
-                    // voz is a per-request field. It holds a name only when the selection event
-                    // ran earlier in this same postback.
+                    // voz is a per-request field, set from the list's selection by the click.
                     synth.SelectVoice(voz); //Escolher a voz, lançada pelo usuario
                     synth.SetOutputToWaveFile(MENSAGEM_AUDIO, formatoAudio);
                     synth.Speak(Text.ToString());
@@ -109,8 +116,8 @@ namespace Speech
             // a trailing space. For example, "Voice A (en-US)" becomes "Voice A ".
             voz = boxVozes.SelectedValue.Split('(')[0]; //pegar o nome da voz
             // This drops that trailing space so the name matches what SelectVoice expects, e.g.
-            // "Voice A ".
-            voz = voz.Substring(0, voz.Length-1); //remover o ultimo caracter
+            // "Voice A". With no selection voz stays empty.
+            if (voz.Length > 0) voz = voz.Substring(0, voz.Length-1); //remover o ultimo caracter
         }
     }
 }

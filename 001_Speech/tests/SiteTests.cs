@@ -33,7 +33,7 @@ public class SiteTests
     {
         File.Delete(Chamada);
 
-        Chamar("Heloisa (pt-BR)", "Senha 42, guichê 3");
+        string pagina = Chamar("Heloisa (pt-BR)", "Senha 42, guichê 3");
 
         byte[] wav = File.ReadAllBytes(Chamada);
         Assert.Equal("RIFF", Encoding.ASCII.GetString(wav, 0, 4));
@@ -41,14 +41,36 @@ public class SiteTests
         Assert.Equal(44100, BitConverter.ToInt32(wav, 24));
         Assert.Equal(16, BitConverter.ToInt16(wav, 34));
         Assert.True(wav.Length > 44100, "a WAV de meio segundo ou mais");
+
+        // Clicking again with the voice left as it was.
+        File.Delete(Chamada);
+        pagina = Chamar("Heloisa (pt-BR)", "Senha 43", pagina);
+
+        Assert.True(File.Exists(Chamada), pagina);
+        Assert.Contains("<option selected=\"selected\" value=\"Heloisa (pt-BR)\">", pagina);
+    }
+
+    [Fact]
+    public void Default_ChamadasAoMesmoTempo_GravamSemErro()
+    {
+        string inicial = new WebClient { Encoding = Encoding.UTF8 }.DownloadString(Site + "Default.aspx");
+        ServicePointManager.DefaultConnectionLimit = 4;
+
+        string[] paginas = Enumerable.Range(0, 4).AsParallel().WithDegreeOfParallelism(4)
+            .Select(i => Chamar("Heloisa (pt-BR)", "Senha " + i + ", paciente Maria da Silva, consultório número 2", inicial)).ToArray();
+
+        Assert.All(paginas, pagina => Assert.StartsWith("<!DOCTYPE html>", pagina.TrimStart()));
+        Assert.Equal("RIFF", Encoding.ASCII.GetString(File.ReadAllBytes(Chamada), 0, 4));
     }
 
     [Fact]
     public void Default_SemVoz_MostraOErroENaoGrava()
     {
+        string pagina = Chamar("Heloisa (pt-BR)", "Senha 41");
         File.Delete(Chamada);
 
-        string pagina = Chamar(null, "Senha 42");
+        // The user clears the chosen voice and clicks.
+        pagina = Chamar(null, "Senha 42", pagina);
 
         Assert.StartsWith("Cannot set voice", pagina);
         Assert.False(File.Exists(Chamada));
@@ -73,12 +95,13 @@ public class SiteTests
     }
 
     /// <summary>
-    /// Posts the Default page back as the browser does: the voice chosen in the list, the message and the button.
+    /// Posts the Default page (given, or else freshly loaded) back as the browser does: the voice chosen in the list,
+    /// the message and the button.
     /// </summary>
-    private static string Chamar(string voz, string mensagem)
+    private static string Chamar(string voz, string mensagem, string pagina = null)
     {
         WebClient cliente = new WebClient { Encoding = Encoding.UTF8 };
-        string pagina = cliente.DownloadString(Site + "Default.aspx");
+        pagina = pagina ?? cliente.DownloadString(Site + "Default.aspx");
         NameValueCollection campos = new NameValueCollection { { "txtMensagem", mensagem }, { "btnChamar", "Chamar" } };
         foreach (Match oculto in Regex.Matches(pagina, "name=\"(__[A-Z]+)\" id=\"[^\"]*\" value=\"([^\"]*)\""))
             campos.Add(oculto.Groups[1].Value, oculto.Groups[2].Value);

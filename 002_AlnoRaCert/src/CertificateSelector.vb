@@ -113,6 +113,7 @@ Public Class CertificateSelector
         Dim permissao As New StorePermission(StorePermissionFlags.AllFlags)
 
         Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+        Me.Cert = Nothing
 
         Dim ext As X509Extension
         Dim certificado As X509Certificate2
@@ -141,22 +142,22 @@ Public Class CertificateSelector
                 'se não tiver nenhuma extensão com o nome acima, então vamos procurar uma
                 'extensão que tenha o nome parecido.
                 For Each candidateExt As X509Extension In certificado.Extensions
-                    If (candidateExt.Oid.FriendlyName.IndexOf("Nome Alternativo") > -1 _
+                    If candidateExt.Oid.FriendlyName IsNot Nothing AndAlso (candidateExt.Oid.FriendlyName.IndexOf("Nome Alternativo") > -1 _
                    OrElse candidateExt.Oid.FriendlyName.IndexOf("Subject Alternative") > -1) Then
                         ext = candidateExt
                     End If
                 Next
             End If
             If ext Is Nothing Then
-                ' A valid certificate without an alternative name ends the whole search with False
-                ' instead of moving on to the next certificate.
-                Return False
+                ' A valid certificate without an alternative name is skipped.
+                Continue For
             End If
             s = ext.Format(True)
 
-            ' Takes the text from the 2.16.76.1.3.3 entry up to the end of its line. If the entry
-            ' is absent, posicao is -1 and the next IndexOf throws.
+            ' Takes the text from the 2.16.76.1.3.3 entry up to the end of its line. A certificate
+            ' without that entry is skipped.
             Dim posicao As Integer = s.IndexOf("2.16.76.1.3.3")
+            If posicao < 0 Then Continue For
             Dim posicao2 As Integer = s.IndexOf(vbCrLf, posicao)
 
             s = s.Substring(posicao, (posicao2 - posicao))

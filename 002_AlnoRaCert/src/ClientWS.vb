@@ -245,6 +245,7 @@ Public Class ClientWS
             Me.statusResp = response.StatusCode
             Debug.Print(String.Format("[ClientWS.SendMessage] StatusCode: {0} ", Me.statusResp))
             Debug.Print(String.Format("[ClientWS.SendMessage] XML Out: {0} ", strResult))
+            response.Close()
         Catch exS As System.Web.Services.Protocols.SoapException
 
         Catch err As System.Net.WebException
@@ -253,6 +254,7 @@ Public Class ClientWS
                 Dim errStream As Stream = err.Response.GetResponseStream()
                 Dim reader As New StreamReader(errStream)
                 Mensagem = reader.ReadToEnd()
+                err.Response.Close()
             Else
                 Mensagem = err.Message
             End If
@@ -282,6 +284,7 @@ Public Class ClientWS
                     Dim reader As New StreamReader(respStream)
                     ' Read the content.
                     strResult = reader.ReadToEnd()
+                    response.Close()
 
 
                 End If
@@ -355,6 +358,7 @@ Public Class ClientWS
 
             'Reading string 
             resp = reader.ReadToEnd()
+            response.Close()
 
             ' The JSON reply is mapped to XML with a "root" element and type attributes: {"a":1}
             ' becomes <root type="object"><a type="number">1</a></root>. A reply that is not JSON

@@ -41,9 +41,23 @@ Public Class CertificadoNaLojaTests
         Assert.False(seletor.BySerialNumber("0102030405"))
     End Sub
 
+    ''' <summary>
+    ''' The store holds the test certificate, without an alternative name, and one whose alternative
+    ''' name has only an e-mail address (and an Authority Key Identifier, which Mono gives no friendly name).
+    ''' </summary>
     <Fact>
-    Public Sub ByDocument_CertificadoSemNomeAlternativo_DevolveFalse()
-        Assert.False(New CertificateSelector().ByDocument("12345678901"))
+    Public Sub ByDocument_SemCertificadoDoDocumento_DevolveFalseEEsqueceOAnterior()
+        Dim outro As New X509Certificate2("outro.cer")
+        MudarLoja(Sub(loja) loja.Add(outro))
+        Try
+            Dim seletor As New CertificateSelector
+            Assert.True(seletor.BySerialNumber(cert.SerialNumber))
+
+            Assert.False(seletor.ByDocument("12345678901"))
+            Assert.Null(seletor.GetCertificate())
+        Finally
+            MudarLoja(Sub(loja) loja.Remove(outro))
+        End Try
     End Sub
 
     <Fact>
