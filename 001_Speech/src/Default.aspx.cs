@@ -40,15 +40,14 @@ namespace Speech
         /// </summary>
         public void GetVoices()
         {
-            List<System.Speech.Synthesis.InstalledVoice> vozes = null;
             System.Speech.Synthesis.SpeechSynthesizer synth = new System.Speech.Synthesis.SpeechSynthesizer();
-            vozes = synth.GetInstalledVoices().ToList(); //Trazer todas as vozes instaladas na maquina do servidor
+            List<System.Speech.Synthesis.InstalledVoice> vozes = synth.GetInstalledVoices().ToList(); //Trazer todas as vozes instaladas na maquina do servidor
             synth.Dispose();
             lstVozes = new List<string>();
-            foreach (System.Speech.Synthesis.InstalledVoice voz in vozes)
+            foreach (System.Speech.Synthesis.InstalledVoice vozInstalada in vozes)
             {
                 //Adiciona os nomes na lista
-                lstVozes.Add(voz.VoiceInfo.Name + " (" + voz.VoiceInfo.Culture.Name + ")");
+                lstVozes.Add(vozInstalada.VoiceInfo.Name + " (" + vozInstalada.VoiceInfo.Culture.Name + ")");
             }
         }
 
@@ -94,13 +93,13 @@ namespace Speech
                     // voz is a per-request field, set from the list's selection by the click.
                     synth.SelectVoice(voz); //Escolher a voz, lançada pelo usuario
                     synth.SetOutputToWaveFile(MENSAGEM_AUDIO, formatoAudio);
-                    synth.Speak(Text.ToString());
+                    synth.Speak(texto);
                     synth.Dispose();
                 }
                 finally
                 {
                     if (synth != null)
-                        ((IDisposable)synth).Dispose();
+                        synth.Dispose();
                 }
             }
             catch (Exception ex)

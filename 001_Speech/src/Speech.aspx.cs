@@ -96,8 +96,6 @@ namespace Speech
                 SpeechAudioFormatInfo formatoAudio = new SpeechAudioFormatInfo(44100, System.Speech.AudioFormat.AudioBitsPerSample.Sixteen, System.Speech.AudioFormat.AudioChannel.Mono);
                 try
                 {
-                    List<InstalledVoice> vozes = synth.GetInstalledVoices().ToList();
-
                     // The voice name is fixed. If that voice is not installed, SelectVoice throws
                     // and the catch below writes the message.
                     synth.SelectVoice("Microsoft Server Speech Text to Speech Voice (pt-BR, Heloisa)");
@@ -108,7 +106,7 @@ namespace Speech
                 finally
                 {
                     if (synth != null)
-                        ((IDisposable)synth).Dispose();
+                        synth.Dispose();
                 }
 
                 #region lame para converter wav em mp3
