@@ -68,8 +68,6 @@ Public Class CertificatePicker
 
         DgCerts.DataSource = MyDt
 
-        Dim myPer As New StorePermission(StorePermissionFlags.AllFlags)
-
         store = New X509Store(StoreName.My, StoreLocation.CurrentUser)
 
         store.Open(OpenFlags.MaxAllowed)

@@ -80,8 +80,6 @@ Public Class CertificateSelector
     ''' <remarks></remarks> 
     Public Function BySerialNumber(ByVal serialNumber As String) As Boolean
         ''' Inicialização das variáveis usadas
-        Dim permission As New StorePermission(StorePermissionFlags.AllFlags)
-
         Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
         Me.Cert = Nothing
         ' Taken once, so every certificate is tested against the same instant.
@@ -110,8 +108,6 @@ Public Class CertificateSelector
     ''' <returns>Bool retornando true ou false de acordo com a operação</returns>
     ''' <remarks></remarks>
     Public Function ByDocument(ByVal docNum As String) As Boolean
-        Dim permissao As New StorePermission(StorePermissionFlags.AllFlags)
-
         Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
         Me.Cert = Nothing
 
@@ -164,13 +160,13 @@ Public Class CertificateSelector
 
             s = s.Split("="c)(1)
 
-            Dim dd() As String = s.Split(" "c)
+            Dim octetos() As String = s.Split(" "c)
 
             certNum = ""
             ' The value is space-separated hex bytes. The first two are skipped and the rest
             ' become characters, e.g. "04 0B 31 32" gives "12".
-            For j As Integer = 2 To dd.Length - 1
-                certNum &= Convert.ToChar(Convert.ToUInt32(dd(j), 16)).ToString
+            For j As Integer = 2 To octetos.Length - 1
+                certNum &= Convert.ToChar(Convert.ToUInt32(octetos(j), 16)).ToString
             Next
 
             ' The first matching certificate wins.

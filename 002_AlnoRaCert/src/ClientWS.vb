@@ -260,11 +260,11 @@ Public Class ClientWS
             End If
             Dim xml_doc As New XmlDocument
             Dim ms As New MemoryStream
-            Dim ex As New Falha
-            ex.Erro = Mensagem
-            ex.XML = strResult
-            Dim serial As New XmlSerializer(ex.GetType)
-            serial.Serialize(ms, ex)
+            Dim falha As New Falha
+            falha.Erro = Mensagem
+            falha.XML = strResult
+            Dim serial As New XmlSerializer(falha.GetType)
+            serial.Serialize(ms, falha)
             ms.Position = 0
             xml_doc.Load(ms)
             strResult = xml_doc.InnerXml
@@ -294,11 +294,11 @@ Public Class ClientWS
 
             Dim xml_doc As New XmlDocument
             Dim ms As New MemoryStream
-            Dim ex3 As New Falha
-            ex3.Erro = ex.Message
-            ex3.XML = strResult
-            Dim serial As New XmlSerializer(ex3.GetType)
-            serial.Serialize(ms, ex3)
+            Dim falha As New Falha
+            falha.Erro = ex.Message
+            falha.XML = strResult
+            Dim serial As New XmlSerializer(falha.GetType)
+            serial.Serialize(ms, falha)
             ms.Position = 0
             xml_doc.Load(ms)
             strResult = xml_doc.InnerXml
@@ -370,10 +370,10 @@ Public Class ClientWS
         Catch ex As Exception
             Dim xml_doc As New XmlDocument
             Dim ms As New MemoryStream
-            Dim ex2 As New Falha
-            ex2.Erro = ex.Message
-            Dim serial As New XmlSerializer(ex2.GetType)
-            serial.Serialize(ms, ex2)
+            Dim falha As New Falha
+            falha.Erro = ex.Message
+            Dim serial As New XmlSerializer(falha.GetType)
+            serial.Serialize(ms, falha)
             ms.Position = 0
             xml_doc.Load(ms)
             strResult = xml_doc.InnerXml
@@ -407,14 +407,12 @@ Public Class ClientWS
         Dim utf8 As New UTF8Encoding()
         Dim byteArray As Byte() = utf8.GetBytes(texto)
 
-        Dim value As String = Convert.ToBase64String(byteArray)
-        Return value
+        Return Convert.ToBase64String(byteArray)
     End Function
 
     Private Function getJSONString(ByVal xml As String) As String
         Dim js As New JavaScriptSerializer
-        Dim json = js.Serialize(xml)
-        Return json
+        Return js.Serialize(xml)
 
     End Function
 
@@ -422,17 +420,17 @@ Public Class ClientWS
         Dim xmlDoc As New XmlDocument
         Dim strmJson As New MemoryStream
         With strmJson
-            Dim jsonString As New StreamWriter(CType(strmJson, Stream))
-            jsonString.Write(json)
-            jsonString.Flush()
+            Dim jsonWriter As New StreamWriter(strmJson)
+            jsonWriter.Write(json)
+            jsonWriter.Flush()
             strmJson.Position = 0
-            Dim jsonReader As XmlDictionaryReader = System.Runtime.Serialization.Json.JsonReaderWriterFactory.CreateJsonReader(CType(strmJson, Stream), XmlDictionaryReaderQuotas.Max)
+            Dim jsonReader As XmlDictionaryReader = System.Runtime.Serialization.Json.JsonReaderWriterFactory.CreateJsonReader(strmJson, XmlDictionaryReaderQuotas.Max)
             With jsonReader
                 ' Read moves onto the root element, so ReadOuterXml returns the whole tree.
                 jsonReader.Read()
                 xmlDoc.LoadXml(jsonReader.ReadOuterXml)
             End With
-            jsonString.Close()
+            jsonWriter.Close()
         End With
         Return xmlDoc.InnerXml 'convert to xml
     End Function
