@@ -111,22 +111,19 @@ namespace Galdador.CertificadoToken
       signedCms.ComputeSignature(signer, false);
 
       //Encode the CMS/PKCS #7 message.
-      byte[] encodedSignedCms = signedCms.Encode();
-      return encodedSignedCms;
+      return signedCms.Encode();
     }
 
     public static byte[] SignedEncryptP7S(byte[] data, X509Certificate2 encryptingCert)
     {
       ContentInfo contentInfo = new ContentInfo(data);
-      // The content is encrypted for the recipient only, not signed, despite the variable name.
-      EnvelopedCms signedCms = new EnvelopedCms(contentInfo);
+      // The content is encrypted for the recipient only, not signed.
+      EnvelopedCms envelopedCms = new EnvelopedCms(contentInfo);
 
       CmsRecipient recipient = new CmsRecipient(encryptingCert);
 
-      signedCms.Encrypt(recipient);
-      byte[] encodedSignedCms = signedCms.Encode();
-      
-      return encodedSignedCms;
+      envelopedCms.Encrypt(recipient);
+      return envelopedCms.Encode();
     }
     /// <summary>
     /// Gera assinatura tipo Enveloped
@@ -183,8 +180,7 @@ namespace Galdador.CertificadoToken
     /// </summary>
     public static X509Certificate2 AddSigner()
     {
-      X509Store stStore = null;
-      stStore = new X509Store(StoreName.My, StoreLocation.CurrentUser);
+      X509Store stStore = new X509Store(StoreName.My, StoreLocation.CurrentUser);
       stStore.Open(OpenFlags.ReadOnly);
       X509Certificate2Collection collection = X509Certificate2UI.SelectFromCollection(
       stStore.Certificates, "Assinador",
